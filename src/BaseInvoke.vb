@@ -29,7 +29,9 @@ Public Class BaseInvokeDel
         newData.SendEvent(EventType, EventName, DelegateEvent, Args, silent)
 
     End Sub
-    Public Function BeginInvoke(ByVal EventType As InstrumentObjects.ODACommon.eRemoteEventTypes, ByVal EventName As String, ByRef DelegateEvent As System.MulticastDelegate, ByVal Args As Object, ByVal silent As Boolean, Optional ByVal Async As Boolean = True) As Boolean
+    ' DelegateEvent is ByVal: the send drops dead subscribers through the Ptr properties, and a
+    ' copy-back of this snapshot into the caller's event field would put them back.
+    Public Function BeginInvoke(ByVal EventType As InstrumentObjects.ODACommon.eRemoteEventTypes, ByVal EventName As String, ByVal DelegateEvent As System.MulticastDelegate, ByVal Args As Object, ByVal silent As Boolean, Optional ByVal Async As Boolean = True) As Boolean
 
         Try
             ' The async path reports True as soon as the send is queued. Only the synchronous path
