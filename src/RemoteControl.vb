@@ -789,14 +789,13 @@ Public Class RemoteControl
     End Function
 
     ''' <summary>
-    ''' The disconnect runs first, so Connected is False while the probes run. The probes call
-    ''' the Safe methods directly, so they are not stopped by the Connected checks in the Notify
-    ''' methods.
+    ''' The probes run first, while Connected is still True: ODARaiseEvent sends nothing once it
+    ''' is False. The disconnect then releases the remote control that the probes claimed.
     ''' </summary>
     Public Sub DisconnectDeadClient()
         'Disconnect the Client and its processes after its crash on the client machine.
-        ClientDisconnectedNotify()
         RemoveOrphanedEvents(False)
+        ClientDisconnectedNotify()
     End Sub
 
     Public Property ReconnectEvtPtr() As MulticastDelegate
