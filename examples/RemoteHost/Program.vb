@@ -62,7 +62,7 @@ Module Program
                                             End Sub
         AddHandler rc.NewStatusLogEvent, Sub(exc)
                                              Show("NewStatusLogEvent", exc.Message)
-                                             server.AddStatusEntry(exc.Message, exc.ToString, EventLogEntryType.Warning)
+                                             server.AddStatusEntry("Setting rejected", exc.Message, EventLogEntryType.Warning)
                                          End Sub
 
         RemotingServices.Marshal(rc, "RemoteControl")
