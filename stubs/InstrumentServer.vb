@@ -75,8 +75,8 @@ Namespace InstrumentServer
             r.XStart = s.XAxisParams.XAxisStart
             r.XStop = s.XAxisParams.XAxisStop
             r.TracePointsSweptMode = s.Resolution.TracePointsSweptMode
-            Dim count As Integer = PointCount(s.DispersionMode, r.XStart, r.XStop, s.Resolution.IncrementSteppedMode, r.TracePointsSweptMode)
-            r.XIncrement = If(s.DispersionMode = ODACommon.eDispersionMode.DISPERSION, (r.XStop - r.XStart) / (count - 1), s.Resolution.IncrementSteppedMode)
+            Dim count As Integer
+            Grid(s.DispersionMode, r.XStart, r.XStop, s.Resolution.IncrementSteppedMode, r.TracePointsSweptMode, count, r.XIncrement)
             FillMeasPort(r.Port1, count, r.XIncrement, s.Length.SpecifiedLengthPort1, s.Length.IndexOfRefraction)
             FillMeasPort(r.Port2, count, r.XIncrement, s.Length.SpecifiedLengthPort2, s.Length.IndexOfRefraction)
         End Sub
@@ -88,8 +88,9 @@ Namespace InstrumentServer
                 n.XStart = s.XAxisParams.XAxisStart
                 n.XStop = s.XAxisParams.XAxisStop
             End If
-            Dim count As Integer = PointCount(s.DispersionMode, n.XStart, n.XStop, n.IncrementSteppedMode, n.TracePointsSweptMode)
-            Dim increment As Double = If(s.DispersionMode = ODACommon.eDispersionMode.DISPERSION, (n.XStop - n.XStart) / (count - 1), n.IncrementSteppedMode)
+            Dim count As Integer
+            Dim increment As Double
+            Grid(s.DispersionMode, n.XStart, n.XStop, n.IncrementSteppedMode, n.TracePointsSweptMode, count, increment)
             Dim ports As ODANormPort() = {n.Results.Port1, n.Results.Port2}
             Dim lengths As Double() = {s.Length.SpecifiedLengthPort1, s.Length.SpecifiedLengthPort2}
             For p As Integer = 0 To 1
@@ -101,11 +102,17 @@ Namespace InstrumentServer
             NormalizationValidator.Validate()
         End Sub
 
-        ' The same count that RemoteControl.CheckIfPointIndexInBounds works from.
-        Private Shared Function PointCount(ByVal mode As ODACommon.eDispersionMode, ByVal xStart As Double, ByVal xStop As Double, ByVal stepSize As Double, ByVal tracePoints As Integer) As Integer
-            If mode = ODACommon.eDispersionMode.DISPERSION Then Return tracePoints
-            Return CInt(Math.Floor(Math.Round((xStop - xStart) / stepSize, 6))) + 1
-        End Function
+        ' The point count that RemoteControl.CheckIfPointIndexInBounds works from, and the spacing:
+        ' the step size, or in dispersion mode the span over the trace points.
+        Private Shared Sub Grid(ByVal mode As ODACommon.eDispersionMode, ByVal xStart As Double, ByVal xStop As Double, ByVal stepSize As Double, ByVal tracePoints As Integer, ByRef count As Integer, ByRef increment As Double)
+            If mode = ODACommon.eDispersionMode.DISPERSION Then
+                count = tracePoints
+                increment = (xStop - xStart) / (count - 1)
+            Else
+                count = CInt(Math.Floor(Math.Round((xStop - xStart) / stepSize, 6))) + 1
+                increment = stepSize
+            End If
+        End Sub
 
         ' Group delay of the fiber, rising with its dispersion across the sweep, and its loss.
         Private Shared Sub FillPort(ByVal port As ODABasePort, ByVal count As Integer, ByVal increment As Double, ByVal length As Double, ByVal index As Double)
