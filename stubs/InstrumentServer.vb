@@ -1,6 +1,7 @@
 ' Stand-in for the instrument application's instrument server (InstrumentServer): it holds the
 ' measurement and normalization objects and the instrument's status. No instrument is attached, so a
-' measurement or normalization run fills the results from the settings with a plain fiber model.
+' measurement or normalization run fills the results from the settings with a plain fiber model, and a
+' measurement run applies each curve fit of the library to port 1's group delay.
 
 Imports Agilent.RALVITRA.Ag86038x.InstrumentObjects
 
@@ -79,6 +80,10 @@ Namespace InstrumentServer
             Grid(s.DispersionMode, r.XStart, r.XStop, s.Resolution.IncrementSteppedMode, r.TracePointsSweptMode, count, r.XIncrement)
             FillMeasPort(r.Port1, count, r.XIncrement, s.Length.SpecifiedLengthPort1, s.Length.IndexOfRefraction)
             FillMeasPort(r.Port2, count, r.XIncrement, s.Length.SpecifiedLengthPort2, s.Length.IndexOfRefraction)
+            Dim x As Double() = Trace(count, Function(i) r.XStart + r.XIncrement * i)
+            For Each fit As ODACurveFit In colCurveFitLibrary
+                fit.Apply(x, r.Port1.GD.RawData)
+            Next
         End Sub
 
         Public Sub RunNormalization()

@@ -423,11 +423,14 @@ Public Class RemoteControlTests
     End Sub
 
     <Fact>
-    Public Sub CurveFitsShowAPlaceholderUntilAFitIsApplied()
+    Public Sub CurveFitsShowAPlaceholderUntilAMeasurementRunAppliesThem()
         Assert.Equal({"Linear", "Quadratic"}, rc.CurveFitCatalog())
         Assert.Equal("No data until curve fit applied.", rc.CurveFitEquation("Linear"))
-        CType(server.colCurveFitLibrary("Linear"), ODACurveFit).Apply({1, 2, 3}, {3, 5, 7})
-        Assert.Equal("y = 1 + 2*x^1", rc.CurveFitEquation("Linear"))
+        rc.SpecifiedLengthPort1 = 10
+        server.RunMeasurement()
+        ' The fiber model's group delay rises by 0.000017 ps/(nm m) times the length per nm.
+        Dim terms As String() = rc.CurveFitEquation("Linear").Split({" + "}, StringSplitOptions.None)
+        Assert.Equal(0.00017, CDbl(terms(1).Replace("*x^1", "")), 9)
         Assert.Equal("Quadratic", rc("Quadratic"))
         Assert.Equal("Second-order polynomial least-squares fit", rc.CurveFitDescription("Quadratic"))
     End Sub
