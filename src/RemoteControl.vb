@@ -688,7 +688,7 @@ Public Class RemoteControl
 
     Private Function NewStatusSafe(ByVal Message As String, ByVal MessageType As EventLogEntryType, Optional ByVal BogusEvent As Boolean = False, Optional ByVal silent As Boolean = False, Optional ByVal async As Boolean = True) As Boolean
         Dim objs() As Object = {Message, CType(MessageType, Int32), BogusEvent}
-        Return newStat.BeginInvoke(ODACommon.eRemoteEventTypes.eNewStatus, "New Status", NewStatusEvent, objs, True, async)
+        Return newStat.BeginInvoke(ODACommon.eRemoteEventTypes.eNewStatus, "New Status", NewStatusEvent, objs, silent, async)
     End Function
 
     Public Property RemotingEventPtr() As MulticastDelegate

@@ -235,6 +235,12 @@ Public Class RemoteControlTests
         Assert.True(Logged("RemoteClient event not responding (Trigger).(Error)"))
         Assert.True(Logged("Remoting application not found.(Error)"))
         Assert.Null(rc.TriggerProgressEventPtr)
+        ' A status that fails to reach the client is reported like any other event.
+        AddHandler rc.NewStatus, Sub(message, messageType, bogus)
+                                     Throw New InvalidOperationException("client gone")
+                                 End Sub
+        rc.NewStatusNotify("ready", EventLogEntryType.Information)
+        Assert.True(Logged("RemoteClient event not responding (New Status).(Error)"))
     End Sub
 
     <Fact>
