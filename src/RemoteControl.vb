@@ -1443,25 +1443,25 @@ Public Class RemoteControl
         If MeasNormType = ODACommon.eMeasNormDataType.MEASUREMENT Then
             Select Case PortNum
                 Case ODACommon.eODAPort.port1
-                    Return CType(m_InstServer.MeasState.MeasurementObj.Results.Port1, ODABasePort).FiberLengthResults
+                    Return m_InstServer.MeasState.MeasurementObj.Results.Port1.FiberLengthResults
                 Case ODACommon.eODAPort.port2
-                    Return CType(m_InstServer.MeasState.MeasurementObj.Results.Port2, ODABasePort).FiberLengthResults
+                    Return m_InstServer.MeasState.MeasurementObj.Results.Port2.FiberLengthResults
             End Select
 
         Else
             Select Case PortNum
                 Case ODACommon.eODAPort.port1
-                    Return CType(m_InstServer.NormState.NormalizationObj.Results.Port1, ODABasePort).FiberLengthResults
+                    Return m_InstServer.NormState.NormalizationObj.Results.Port1.FiberLengthResults
                 Case ODACommon.eODAPort.port2
-                    Return CType(m_InstServer.NormState.NormalizationObj.Results.Port2, ODABasePort).FiberLengthResults
+                    Return m_InstServer.NormState.NormalizationObj.Results.Port2.FiberLengthResults
             End Select
         End If
     End Function
     Public Function GetXStartVal() As Double
-        Return CType(m_InstServer.MeasState.MeasurementObj.Results, ODABaseResults).XStart
+        Return m_InstServer.MeasState.MeasurementObj.Results.XStart
     End Function
     Public Function GetXStopVal() As Double
-        Return CType(m_InstServer.MeasState.MeasurementObj.Results, ODABaseResults).XStop
+        Return m_InstServer.MeasState.MeasurementObj.Results.XStop
     End Function
 
     ''' <summary>
@@ -1478,15 +1478,15 @@ Public Class RemoteControl
             'property. Use calculations here.
             If .Settings.DispersionMode = ODACommon.eDispersionMode.DISPERSION Then
                 ' With no trace points the spacing is reported as 0 rather than dividing.
-                If CType(.Results, ODABaseResults).TracePointsSweptMode = 0 Then Return 0
-                i = CType(CType(.Results, ODABaseResults).TracePointsSweptMode - 1, Int32)
+                If .Results.TracePointsSweptMode = 0 Then Return 0
+                i = .Results.TracePointsSweptMode - 1
                 ' The spacing is the span divided by the number of intervals, not the number
                 ' of points. Example: XStart 1520, XStop 1560 and 401 points give 40 / 400 =
                 ' 0.1.
-                j = (CType(.Results, ODABaseResults).XStop - CType(.Results, ODABaseResults).XStart) / i
+                j = (.Results.XStop - .Results.XStart) / i
                 Return j
             Else
-                Return CType(m_InstServer.MeasState.MeasurementObj.Results, ODABaseResults).XIncrement
+                Return m_InstServer.MeasState.MeasurementObj.Results.XIncrement
             End If
         End With
     End Function
@@ -1502,7 +1502,7 @@ Public Class RemoteControl
 
     Public Function GetDataForGraph(ByVal measurementType As ODACommon.eMeasurementType, ByVal PortNum As ODACommon.eODAPort) As Double()
         Dim port As ODAMeasPort
-        Dim fileGenLastIndex As Object
+        Dim fileGenLastIndex As Integer
         Dim dataArray As Double()
 
         ' Every port other than port1 reads Port2 results.
@@ -1523,9 +1523,9 @@ Public Class RemoteControl
                     fileGenLastIndex -= 1
                 End If
             Case ODACommon.eMeasurementType.GAIN
-                dataArray = CType(port, ODABasePort).Gain.RawData
+                dataArray = port.Gain.RawData
             Case ODACommon.eMeasurementType.GD
-                dataArray = CType(port, ODABasePort).GD.RawData
+                dataArray = port.GD.RawData
             Case ODACommon.eMeasurementType.PDL
                 dataArray = port.PDL.RawData
             Case ODACommon.eMeasurementType.PMD
@@ -1541,7 +1541,7 @@ Public Class RemoteControl
             ' ReDim Preserve builds a new array of fileGenLastIndex + 1 elements and rebinds
             ' only the local variable. The port's RawData is left at full length. Example: an
             ' index of 99 returns 100 values.
-            ReDim Preserve dataArray(CType(fileGenLastIndex, Integer))
+            ReDim Preserve dataArray(fileGenLastIndex)
         End If
         Console.WriteLine("Array Length After = " & dataArray.Length.ToString)
         Return dataArray
