@@ -83,7 +83,6 @@ Public Class BaseInvoke
 
     ' Helper function so that we can perform some post processing management in one common area.
     Function SendEvent(ByVal eventType As InstrumentObjects.ODACommon.eRemoteEventTypes, ByVal EventName As String, ByRef DelegateEvent As System.MulticastDelegate, ByVal Args As Object, ByVal silent As Boolean) As Boolean
-        Dim c As Boolean = True
         Try
             ' ChannelMutex serializes sends and reconnects across threads. It must be released on
             ' this same thread, which the Finally does.
@@ -96,7 +95,7 @@ Public Class BaseInvoke
                 ' count reads 0.
                 If SendEvent = False AndAlso GetNumberOfEventSubscribers(eventType) = 0 Then
                     ' Is this client still alive
-                    If m_parentRC.CheckClientAlive(eventType) = c Then
+                    If m_parentRC.CheckClientAlive(eventType) = True Then
                         ' We must have need another connection (timeout or lost connection (crash/kill/lost comm)....
                         m_parentRC.ReconnectSafe(eventType, False, True)
                         ' Gives the client time to subscribe again before the single resend. The
@@ -149,7 +148,6 @@ Public Class BaseInvoke
     ''' Returns 0 for an unlisted event type.
     ''' </summary>
     Private Function GetNumberOfEventSubscribers(ByVal eventType As InstrumentObjects.ODACommon.eRemoteEventTypes) As Integer
-        Dim count As Integer = 0
         Select Case eventType
             Case InstrumentObjects.ODACommon.eRemoteEventTypes.RCReconnectEvent
                 Return GetNumberOfEventSubscribers(ParentRC.ReconnectEvtPtr)
@@ -176,7 +174,7 @@ Public Class BaseInvoke
             Case InstrumentObjects.ODACommon.eRemoteEventTypes.RemotingEvent
                 Return GetNumberOfEventSubscribers(ParentRC.RemotingEventPtr)
         End Select
-        Return count
+        Return 0
     End Function
 
     ''' <summary>

@@ -728,8 +728,7 @@ Public Class RemoteControl
         ' it; clearing happens in ClientDisconnectedNotify.
         If connected = False Then Exit Sub  'Don't disconnect like this, do an ODA2 initiated disconnect (in module).
 
-        Dim isConnected As Boolean = True
-        If connected = isConnected Then
+        If connected = True Then
             m_ClientAlive = True
         End If
 
@@ -756,12 +755,11 @@ Public Class RemoteControl
     Public Function CheckClientAlive(ByVal eventType As ODACommon.eRemoteEventTypes) As Boolean
         'Purpose: Check to see if remote client is still there.  If not, all RC event methods are removed so 
         '         as not to cause exceptions.
-        Dim fResult As Boolean = True
         ' The remote control check itself always reports alive, without probing.
         If eventType = ODACommon.eRemoteEventTypes.eRemoteControlCheck Then
             Return True
         End If
-        If m_ClientAlive = fResult Then
+        If m_ClientAlive = True Then
             ' The result of this probe is ignored. Liveness is judged only from whether
             ' ConnectedEvtEvent still holds subscribers after the raise.
             ConnectedStatusSafe(True, True, True)
@@ -1469,8 +1467,7 @@ Public Class RemoteControl
     ''' GetXValueFromPointIndex does.
     ''' </summary>
     Public Function GetXIncrement()
-        Dim i As Double
-        Dim j As Double
+        Dim intervals As Double
 
         With m_InstServer.MeasState.MeasurementObj
             'For dispersion the length of the data array varies even though the frequency spacing...
@@ -1479,12 +1476,11 @@ Public Class RemoteControl
             If .Settings.DispersionMode = ODACommon.eDispersionMode.DISPERSION Then
                 ' With no trace points the spacing is reported as 0 rather than dividing.
                 If .Results.TracePointsSweptMode = 0 Then Return 0
-                i = .Results.TracePointsSweptMode - 1
+                intervals = .Results.TracePointsSweptMode - 1
                 ' The spacing is the span divided by the number of intervals, not the number
                 ' of points. Example: XStart 1520, XStop 1560 and 401 points give 40 / 400 =
                 ' 0.1.
-                j = (.Results.XStop - .Results.XStart) / i
-                Return j
+                Return (.Results.XStop - .Results.XStart) / intervals
             Else
                 Return m_InstServer.MeasState.MeasurementObj.Results.XIncrement
             End If
