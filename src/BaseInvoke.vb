@@ -18,15 +18,15 @@ Public Class BaseInvokeDel
     ''' <summary>
     ''' Same signature as WrappedBaseInvoke, so del can be bound to it and called with BeginInvoke.
     ''' </summary>
-    Public Delegate Sub DoBaseInvokeDelegate(ByVal newData As BaseInvoke, ByVal EventType As InstrumentObjects.ODACommon.eRemoteEventTypes, ByVal EventName As String, ByRef DelegateEvent As System.MulticastDelegate, ByVal Args As Object, ByVal silent As Boolean)
+    Public Delegate Sub DoBaseInvokeDelegate(ByVal invoker As BaseInvoke, ByVal EventType As InstrumentObjects.ODACommon.eRemoteEventTypes, ByVal EventName As String, ByRef DelegateEvent As System.MulticastDelegate, ByVal Args As Object, ByVal silent As Boolean)
     Private m_Parent As RemoteControl
     Private m_baseInvokeInv As BaseInvoke
     Private del As DoBaseInvokeDelegate
 
 
-    Private Sub WrappedBaseInvoke(ByVal newData As BaseInvoke, ByVal EventType As InstrumentObjects.ODACommon.eRemoteEventTypes, ByVal EventName As String, ByRef DelegateEvent As System.MulticastDelegate, ByVal Args As Object, ByVal silent As Boolean)
+    Private Sub WrappedBaseInvoke(ByVal invoker As BaseInvoke, ByVal EventType As InstrumentObjects.ODACommon.eRemoteEventTypes, ByVal EventName As String, ByRef DelegateEvent As System.MulticastDelegate, ByVal Args As Object, ByVal silent As Boolean)
 
-        newData.SendEvent(EventType, EventName, DelegateEvent, Args, silent)
+        invoker.SendEvent(EventType, EventName, DelegateEvent, Args, silent)
 
     End Sub
     ' DelegateEvent is ByVal: the send drops dead subscribers through the Ptr properties, and a

@@ -527,7 +527,7 @@ Public Class RemoteControl
 
     Public Function LambdaZeroProbabilitySafe(ByVal dTimeRemaining As Double, ByVal eProbability As ODACommon.enumTLSSettlingProbability, ByVal BogusEvent As Boolean, Optional ByVal silent As Boolean = False, Optional ByVal async As Boolean = True) As Boolean
         Dim objs() As Object = {dTimeRemaining, CType(eProbability, Int32), BogusEvent}
-        Return lambdaProg.BeginInvoke(ODACommon.eRemoteEventTypes.eLambdaZeroProbability, "TLS Settling Probability", LambdaZeroProbabilityEvent, objs, silent, async)
+        Return lambdaZeroProb.BeginInvoke(ODACommon.eRemoteEventTypes.eLambdaZeroProbability, "TLS Settling Probability", LambdaZeroProbabilityEvent, objs, silent, async)
 
     End Function
 
@@ -1688,7 +1688,7 @@ Public Class RemoteControl
     ''' Each event has its own invoker instance, created with this object as owner.
     ''' </summary>
     Private sweepProg As New BaseInvokeDel(Me)
-    Private lambdaProg As New BaseInvokeDel(Me)
+    Private lambdaZeroProb As New BaseInvokeDel(Me)
     Private lambdaZeroProg As New BaseInvokeDel(Me)
     Private triggerProg As New BaseInvokeDel(Me)
     Private presetProg As New BaseInvokeDel(Me)
