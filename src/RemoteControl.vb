@@ -153,7 +153,7 @@ Public Class RemoteControl
     End Property
 
     Public Sub New()
-        MyBase.new()
+        MyBase.New()
         ' Starting at unitialized is what lets PresetProgressNotify skip the startup preset.
         m_InstrumentState = ODACommon.eInstrumentStatus.unitialized
         m_Connected = False
@@ -288,48 +288,48 @@ Public Class RemoteControl
         Dim FAILMSG As String = Nothing
         Dim fResult As Boolean = True
 
-        If RemoveAllSubscribersFromEvent(SweepProgressEvent) = 0 Then
+        If RemoveAllSubscribersFromEvent(SweepProgressEvent) = False Then
             fResult = False
             FAILMSG &= "SweepProgressEvent,"
         End If
 
-        If RemoveAllSubscribersFromEvent(LambdaZeroProbabilityEvent) = 0 Then
+        If RemoveAllSubscribersFromEvent(LambdaZeroProbabilityEvent) = False Then
             fResult = False
             FAILMSG &= "LambdaZeroProbabilityEvent,"
         End If
-        If RemoveAllSubscribersFromEvent(LambdaZeroProgressEvent) = 0 Then
+        If RemoveAllSubscribersFromEvent(LambdaZeroProgressEvent) = False Then
             fResult = False
             FAILMSG &= "LambdaZeroProgressEvent,"
         End If
-        If RemoveAllSubscribersFromEvent(TriggerProgressEvent) = 0 Then
+        If RemoveAllSubscribersFromEvent(TriggerProgressEvent) = False Then
             fResult = False
             FAILMSG &= "TriggerProgressEvent,"
         End If
-        If RemoveAllSubscribersFromEvent(PresetProgressEvent) = 0 Then
+        If RemoveAllSubscribersFromEvent(PresetProgressEvent) = False Then
             fResult = False
             FAILMSG &= "PresetProgressEvent,"
         End If
-        If RemoveAllSubscribersFromEvent(NewDataUpdateEvent) = 0 Then
+        If RemoveAllSubscribersFromEvent(NewDataUpdateEvent) = False Then
             fResult = False
             FAILMSG &= "NewDataUpdateEvent,"
         End If
-        If RemoveAllSubscribersFromEvent(EstimatedTestTimeEvent) = 0 Then
+        If RemoveAllSubscribersFromEvent(EstimatedTestTimeEvent) = False Then
             fResult = False
             FAILMSG &= "EstimatedTestTimeEvent,"
         End If
-        If RemoveAllSubscribersFromEvent(NewDataUpdatePortMonitorEvent) = 0 Then
+        If RemoveAllSubscribersFromEvent(NewDataUpdatePortMonitorEvent) = False Then
             fResult = False
             FAILMSG &= "NewDataUpdatePortMonitorEvent,"
         End If
-        If RemoveAllSubscribersFromEvent(NewStatusEvent) = 0 Then
+        If RemoveAllSubscribersFromEvent(NewStatusEvent) = False Then
             fResult = False
             FAILMSG &= "NewStatusEvent,"
         End If
-        If RemoveAllSubscribersFromEvent(RemotingEvent) = 0 Then
+        If RemoveAllSubscribersFromEvent(RemotingEvent) = False Then
             fResult = False
             FAILMSG &= "RemotingEvent,"
         End If
-        If RemoveAllSubscribersFromEvent(ConnectedEvtEvent) = 0 Then
+        If RemoveAllSubscribersFromEvent(ConnectedEvtEvent) = False Then
             fResult = False
             FAILMSG &= "ConnectedEvtEvent,"
         End If
